@@ -63,7 +63,7 @@ Public Class ModuleTests
 
     <Fact>
     Public Sub SecuredFeedRedirectsWithoutTabIdAndGivesNoPermissionsItemToWhoMayNotView()
-        SetModule2(New Dictionary(Of String, String) From {{"chkSecurity", "on"}, {"txtFeedRootTitle", "Members"}, {"txtNoPerms", "Sign in first"}})
+        SetModule2(New Dictionary(Of String, String) From {{"chkSecurity", "on"}, {"chkTitle", "on"}, {"chkDescription", "on"}, {"txtFeedRootTitle", "Members"}, {"txtNoPerms", "Sign in first"}})
         Dim b As New Browser
         b.GetPage(Feed & "?ModuleID=2")
         Assert.EndsWith("/" & TabPage, b.LastUrl.ToString())
@@ -75,5 +75,46 @@ Public Class ModuleTests
         ' Module 2 is not on tab 2.
         channel = XDocument.Parse(SignedIn("admin").GetPage(Feed & "?ModuleID=2&TabID=2")).Root.Element("channel")
         Assert.Equal("Sign in first", channel.Element("item").Element("description").Value)
+    End Sub
+
+    ' Module 2's feed channel, with its query over the test rows and the given settings, as the reader reads it.
+    Private Shared Function ReadModule2(ByVal settings As Dictionary(Of String, String), ByVal reader As Browser) As XElement
+        settings("txtSQLQuery") = "SELECT * FROM Items ORDER BY Id"
+        SetModule2(settings)
+        Return XDocument.Parse(reader.GetPage(Feed & "?ModuleID=2&TabID=1")).Root.Element("channel")
+    End Function
+
+    <Fact>
+    Public Sub SecuredFeedListsRowsWithEveryOptionOnToSignedInReader()
+        Dim reader As New Browser
+        reader.SignIn("admin")
+        Dim dc As XNamespace = "http://purl.org/dc/elements/1.1/"
+        Dim channel = ReadModule2(New Dictionary(Of String, String) From {
+            {"chkSecurity", "on"}, {"chkTitle", "on"}, {"chkDescription", "on"}, {"chkLink", "on"}, {"chkPubDate", "on"},
+            {"chkCreator", "on"}, {"chkCategory", "on"}, {"chkImageURL", "on"}, {"chkUTCConvert", "on"},
+            {"txtUTMSource", "news"}, {"txtUTMMedium", "rss"}}, reader)
+        Dim rows = channel.Elements("item").ToList()
+
+        Assert.Equal({"First", "Second"}, rows.Select(Function(item) item.Element("title").Value))
+        Assert.Equal("One<br /><a href=""http://example.com/1""><img src=""http://example.com/1.png"" height=""40"" width=""60"" /></a>",
+                     rows(0).Element("description").Value)
+        Assert.Equal("Two", rows(1).Element("description").Value)
+        Assert.Equal("http://example.com/1?utm_source=news&utm_medium=rss", rows(0).Element("link").Value)
+        Assert.Equal("http://example.com/2?id=2&utm_source=news&utm_medium=rss", rows(1).Element("link").Value)
+        Assert.Equal("Tue, 01 Dec 2026 04:30:00 GMT", rows(0).Element("pubDate").Value)
+        Assert.Equal("Ann", rows(0).Element(dc + "creator").Value)
+        Assert.Equal("News", rows(0).Element("category").Value)
+        Assert.Equal("http://127.0.0.1:8080?utm_source=news&utm_medium=rss", channel.Element("link").Value)
+    End Sub
+
+    <Fact>
+    Public Sub OptionsOffLeaveTheirElementsOutAndDatesLocal()
+        Dim rows = ReadModule2(New Dictionary(Of String, String) From {
+            {"chkSecurity", Nothing}, {"chkTitle", Nothing}, {"chkDescription", "on"}, {"chkLink", Nothing}, {"chkPubDate", "on"},
+            {"chkCreator", Nothing}, {"chkCategory", Nothing}, {"chkImageURL", Nothing}, {"chkUTCConvert", Nothing}}, New Browser).Elements("item").ToList()
+
+        Assert.Equal({"description", "pubDate"}, rows(0).Elements().Select(Function(e) e.Name.LocalName))
+        Assert.Equal("One", rows(0).Element("description").Value)
+        Assert.Equal("Tue, 01 Dec 2026 10:00:00 GMT", rows(0).Element("pubDate").Value)
     End Sub
 End Class

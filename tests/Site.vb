@@ -1,4 +1,5 @@
-' Starts the example site with the start command for the tests, and stops it after them.
+' Starts the example site with the start command for the tests, in a time zone other than UTC, on an SQLite
+' file with two rows, and stops it after them.
 Public Class Site
     Implements IDisposable
 
@@ -6,7 +7,16 @@ Public Class Site
     Private ReadOnly Started As Process
 
     Public Sub New()
-        Dim info As New ProcessStartInfo("bash", IO.Path.Combine(Root, "stubs/start"))
+        Dim database = IO.Path.GetTempFileName()
+        Using connection As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & database), command = connection.CreateCommand()
+            connection.Open()
+            command.CommandText = "CREATE TABLE Items (Id, Title, Description, Link, PubDate, Creator, Category, ImageURL, ImageHeight, ImageWidth);" &
+                "INSERT INTO Items VALUES (2, 'Second', 'Two', 'http://example.com/2?id=2', '2026-12-02 10:00:00', 'Bob', 'Sport', '', '', '');" &
+                "INSERT INTO Items VALUES (1, 'First', 'One', 'http://example.com/1', '2026-12-01 10:00:00', 'Ann', 'News', 'http://example.com/1.png', '40', '60')"
+            command.ExecuteNonQuery()
+        End Using
+        Dim info As New ProcessStartInfo("bash", {IO.Path.Combine(Root, "stubs/start"), database})
+        info.Environment("TZ") = "Asia/Kolkata"
         Started = Process.Start(info)
         Dim deadline = Date.Now.AddSeconds(90)
         Do
