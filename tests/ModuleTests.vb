@@ -86,8 +86,7 @@ Public Class ModuleTests
 
     <Fact>
     Public Sub SecuredFeedListsRowsWithEveryOptionOnToSignedInReader()
-        Dim reader As New Browser
-        reader.SignIn("admin")
+        Dim reader = SignedIn("admin")
         Dim dc As XNamespace = "http://purl.org/dc/elements/1.1/"
         Dim channel = ReadModule2(New Dictionary(Of String, String) From {
             {"chkSecurity", "on"}, {"chkTitle", "on"}, {"chkDescription", "on"}, {"chkLink", "on"}, {"chkPubDate", "on"},

@@ -45,7 +45,11 @@ Public Class Browser
     Public LastUrl As Uri
 
     Public Function GetPage(ByVal url As String) As String
-        Dim response = Client.GetAsync(url).Result
+        Return Read(Client.GetAsync(url).Result)
+    End Function
+
+    ' The page that the request ended at, after any redirects.
+    Private Function Read(ByVal response As HttpResponseMessage) As String
         LastUrl = response.RequestMessage.RequestUri
         Return response.Content.ReadAsStringAsync().Result
     End Function
@@ -58,8 +62,8 @@ Public Class Browser
             Dim name = Regex.Match(attrs, "name=""([^""]*)""").Groups(1).Value
             If attrs.Contains("disabled") OrElse attrs.Contains("type=""submit""") OrElse
                 (attrs.Contains("type=""checkbox""") AndAlso Not attrs.Contains("checked")) Then Continue For
-            fields(name) = WebUtility.HtmlDecode(Regex.Match(attrs, "value=""([^""]*)""").Groups(1).Value)
-            If attrs.Contains("type=""checkbox""") Then fields(name) = "on"
+            fields(name) = If(attrs.Contains("type=""checkbox"""), "on",
+                WebUtility.HtmlDecode(Regex.Match(attrs, "value=""([^""]*)""").Groups(1).Value))
         Next
         For Each area As Match In Regex.Matches(html, "<textarea ([^>]*)>\r?\n?(.*?)</textarea>", RegexOptions.Singleline)
             If Not area.Groups(1).Value.Contains("disabled") Then
@@ -78,9 +82,7 @@ Public Class Browser
             If change.Value Is Nothing Then fields.Remove(name) Else fields(name) = change.Value
         Next
         fields(button) = button
-        Dim response = Client.PostAsync(url, New FormUrlEncodedContent(fields)).Result
-        LastUrl = response.RequestMessage.RequestUri
-        Return response.Content.ReadAsStringAsync().Result
+        Return Read(Client.PostAsync(url, New FormUrlEncodedContent(fields)).Result)
     End Function
 
     Public Sub SignIn(ByVal name As String)

@@ -71,9 +71,9 @@ Namespace Entities.Modules
 
         ' appSettings "Module<id>" = "<tab id>,<All Users or Registered Users>"; Nothing when the module is not on that tab.
         Public Function GetModule(ByVal ModuleId As Integer, ByVal TabId As Integer, ByVal ignoreCache As Boolean) As ModuleInfo
-            Dim layout As String = ConfigurationManager.AppSettings("Module" & ModuleId)
-            If layout Is Nothing OrElse layout.Split(","c)(0) <> CStr(TabId) Then Return Nothing
-            Return New ModuleInfo With {.ModuleID = ModuleId, .TabID = TabId, .ViewRoles = layout.Split(","c)(1)}
+            Dim layout As String() = ConfigurationManager.AppSettings("Module" & ModuleId)?.Split(","c)
+            If layout Is Nothing OrElse layout(0) <> CStr(TabId) Then Return Nothing
+            Return New ModuleInfo With {.ModuleID = ModuleId, .TabID = TabId, .ViewRoles = layout(1)}
         End Function
     End Class
 
