@@ -21,7 +21,13 @@ Public Class RSSDB
         Dim SQL_Command As SqlCommand = New SqlCommand(txtSQLQuery, SQL_Connection)
         SQL_Connection.Open()
 
-        GetRows = SQL_Command.ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            GetRows = SQL_Command.ExecuteReader(CommandBehavior.CloseConnection)
+        Catch
+            'No reader closes the connection then
+            SQL_Connection.Close()
+            Throw
+        End Try
 
     End Function
 

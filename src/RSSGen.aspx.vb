@@ -222,60 +222,63 @@ Public Class RSSGen
         xmlFeed.WriteElementString("description", rssfeedrootdescrip)
         xmlFeed.WriteElementString("ttl", "60")
 
-        If bl_ViewPerms = True Then
+        If bl_ViewPerms = True AndAlso rssfeedSQLquery <> "" Then
 
-            'RSS Items
+            'RSS Items (none while no query is set)
             Dim cyvanixRSS As New RSSDB
             Dim RSS_rowset As SqlDataReader = cyvanixRSS.GetRows(rssfeedSQLquery)
+            Try
 
-            While RSS_rowset.Read()
+                While RSS_rowset.Read()
 
-                xmlFeed.WriteStartElement("item")
-                If rssfeedtitle = True Then
-                    xmlFeed.WriteElementString("title", CStr(RSS_rowset.Item("Title")))
-                End If
-
-                Dim fullImage As String = ""
-                If rssimageurl = True Then
-                    If CStr(RSS_rowset.Item("ImageURL")) <> Nothing Then
-                        fullImage = "<br /><a href=""" _
-                                    & CStr(RSS_rowset.Item("Link")) & """><img src=""" _
-                                    & CStr(RSS_rowset.Item("ImageURL")) & """"
-                        If CStr(RSS_rowset.Item("ImageHeight")) <> Nothing Then
-                            fullImage &= " height=""" & CStr(RSS_rowset.Item("ImageHeight")) & """"
-                        End If
-                        If CStr(RSS_rowset.Item("ImageWidth")) <> Nothing Then
-                            fullImage &= " width=""" & CStr(RSS_rowset.Item("ImageWidth")) & """"
-                        End If
-                        fullImage &= " /></a>"
+                    xmlFeed.WriteStartElement("item")
+                    If rssfeedtitle = True Then
+                        xmlFeed.WriteElementString("title", RSS_rowset.Item("Title").ToString())
                     End If
-                End If
-                If rssfeeddescrip = True Then
-                    xmlFeed.WriteElementString("description", CStr(RSS_rowset.Item("Description")) & fullImage)
-                End If
-                If rssfeedlink = True Then
-                    xmlFeed.WriteElementString("link", AddUTMTags(CStr(RSS_rowset.Item("Link"))))
-                End If
-                If rssfeedpubdate = True Then
-                    If rssutcconvert = True Then
-                        xmlFeed.WriteElementString("pubDate", CDate(RSS_rowset.Item("PubDate")).ToUniversalTime.ToString("r"))
-                    Else
-                        xmlFeed.WriteElementString("pubDate", CDate(RSS_rowset.Item("PubDate")).ToString("r"))
+
+                    Dim fullImage As String = ""
+                    If rssimageurl = True Then
+                        If RSS_rowset.Item("ImageURL").ToString() <> Nothing Then
+                            fullImage = "<br /><a href=""" _
+                                        & RSS_rowset.Item("Link").ToString() & """><img src=""" _
+                                        & RSS_rowset.Item("ImageURL").ToString() & """"
+                            If RSS_rowset.Item("ImageHeight").ToString() <> Nothing Then
+                                fullImage &= " height=""" & RSS_rowset.Item("ImageHeight").ToString() & """"
+                            End If
+                            If RSS_rowset.Item("ImageWidth").ToString() <> Nothing Then
+                                fullImage &= " width=""" & RSS_rowset.Item("ImageWidth").ToString() & """"
+                            End If
+                            fullImage &= " /></a>"
+                        End If
                     End If
-                End If
-                If rssfeedcreator = True Then
-                    xmlFeed.WriteElementString("dc:creator", CStr(RSS_rowset.Item("Creator")))
-                End If
-                If rssfeedcategory = True Then
-                    xmlFeed.WriteElementString("category", CStr(RSS_rowset.Item("Category")))
-                End If
-                xmlFeed.WriteEndElement()
+                    If rssfeeddescrip = True Then
+                        xmlFeed.WriteElementString("description", RSS_rowset.Item("Description").ToString() & fullImage)
+                    End If
+                    If rssfeedlink = True Then
+                        xmlFeed.WriteElementString("link", AddUTMTags(RSS_rowset.Item("Link").ToString()))
+                    End If
+                    If rssfeedpubdate = True AndAlso Not IsDBNull(RSS_rowset.Item("PubDate")) Then
+                        If rssutcconvert = True Then
+                            xmlFeed.WriteElementString("pubDate", CDate(RSS_rowset.Item("PubDate")).ToUniversalTime.ToString("r"))
+                        Else
+                            xmlFeed.WriteElementString("pubDate", CDate(RSS_rowset.Item("PubDate")).ToString("r"))
+                        End If
+                    End If
+                    If rssfeedcreator = True Then
+                        xmlFeed.WriteElementString("dc:creator", RSS_rowset.Item("Creator").ToString())
+                    End If
+                    If rssfeedcategory = True Then
+                        xmlFeed.WriteElementString("category", RSS_rowset.Item("Category").ToString())
+                    End If
+                    xmlFeed.WriteEndElement()
 
-            End While
+                End While
 
-            RSS_rowset.Close()
+            Finally
+                RSS_rowset.Close()
+            End Try
 
-        Else
+        ElseIf bl_ViewPerms = False Then
             xmlFeed.WriteStartElement("item")
             If rssfeedtitle = True Then
                 xmlFeed.WriteElementString("title", rssfeednoviewperms)
@@ -284,7 +287,7 @@ Public Class RSSGen
                 xmlFeed.WriteElementString("description", rssfeednoviewperms)
             End If
             If rssfeedlink = True Then
-                xmlFeed.WriteElementString("link", _portalSettings.PortalAlias.HTTPAlias)
+                xmlFeed.WriteElementString("link", FeedLink)
             End If
             If rssfeedpubdate = True Then
                 xmlFeed.WriteElementString("pubDate", Date.Now.ToUniversalTime.ToString("r"))

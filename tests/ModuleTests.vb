@@ -103,6 +103,9 @@ Public Class ModuleTests
         Assert.Equal("Tue, 01 Dec 2026 04:30:00 GMT", rows(0).Element("pubDate").Value)
         Assert.Equal("Ann", rows(0).Element(dc + "creator").Value)
         Assert.Equal("News", rows(0).Element("category").Value)
+        ' NULL columns: empty texts, no image and no pubDate.
+        Assert.Equal({"", ""}, {rows(1).Element(dc + "creator").Value, rows(1).Element("category").Value})
+        Assert.Null(rows(1).Element("pubDate"))
         Assert.Equal("http://127.0.0.1:8080?utm_source=news&utm_medium=rss", channel.Element("link").Value)
     End Sub
 

@@ -1,5 +1,5 @@
 ' Starts the example site with the start command for the tests, in a time zone other than UTC, on an SQLite
-' file with two rows, and stops it after them.
+' file with two rows (the second with NULL columns), and stops it after them.
 Public Class Site
     Implements IDisposable
 
@@ -11,7 +11,7 @@ Public Class Site
         Using connection As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & database), command = connection.CreateCommand()
             connection.Open()
             command.CommandText = "CREATE TABLE Items (Id, Title, Description, Link, PubDate, Creator, Category, ImageURL, ImageHeight, ImageWidth);" &
-                "INSERT INTO Items VALUES (2, 'Second', 'Two', 'http://example.com/2?id=2', '2026-12-02 10:00:00', 'Bob', 'Sport', '', '', '');" &
+                "INSERT INTO Items VALUES (2, 'Second', 'Two', 'http://example.com/2?id=2', NULL, NULL, NULL, NULL, NULL, NULL);" &
                 "INSERT INTO Items VALUES (1, 'First', 'One', 'http://example.com/1', '2026-12-01 10:00:00', 'Ann', 'News', 'http://example.com/1.png', '40', '60')"
             command.ExecuteNonQuery()
         End Using
