@@ -167,8 +167,8 @@ Public MustInherit Class Settings
         Try
             ' Text values are trimmed, so text made only of spaces is stored as "" and later loads
             ' as the default.
-            objModules.UpdateModuleSetting(ModuleId, "rssfeedroottitle", txtFeedRootTitle.Text.Trim.ToString)
-            objModules.UpdateModuleSetting(ModuleId, "rssfeedrootdescription", txtFeedRootDescription.Text.Trim.ToString)
+            objModules.UpdateModuleSetting(ModuleId, "rssfeedroottitle", txtFeedRootTitle.Text.Trim)
+            objModules.UpdateModuleSetting(ModuleId, "rssfeedrootdescription", txtFeedRootDescription.Text.Trim)
             ' Boolean.ToString gives "True" or "False", the form LoadSettings converts back.
             objModules.UpdateModuleSetting(ModuleId, "rssfeedtitle", chkTitle.Checked.ToString)
             objModules.UpdateModuleSetting(ModuleId, "rssfeeddescription", chkDescription.Checked.ToString)
@@ -177,12 +177,12 @@ Public MustInherit Class Settings
             objModules.UpdateModuleSetting(ModuleId, "rssfeedcreator", chkCreator.Checked.ToString)
             objModules.UpdateModuleSetting(ModuleId, "rssfeedcategory", chkCategory.Checked.ToString)
             objModules.UpdateModuleSetting(ModuleId, "rssimageurl", chkImageURL.Checked.ToString)
-            objModules.UpdateModuleSetting(ModuleId, "rssfeedsqlquery", txtSQLQuery.Text.Trim.ToString)
+            objModules.UpdateModuleSetting(ModuleId, "rssfeedsqlquery", txtSQLQuery.Text.Trim)
             objModules.UpdateModuleSetting(ModuleId, "rsssecurity", chkSecurity.Checked.ToString)
-            objModules.UpdateModuleSetting(ModuleId, "rssnoviewperms", txtNoPerms.Text.Trim.ToString)
+            objModules.UpdateModuleSetting(ModuleId, "rssnoviewperms", txtNoPerms.Text.Trim)
             objModules.UpdateModuleSetting(ModuleId, "rssutcconvert", chkUTCConvert.Checked.ToString)
-            objModules.UpdateModuleSetting(ModuleId, "rssutmsource", txtUTMSource.Text.Trim.ToString)
-            objModules.UpdateModuleSetting(ModuleId, "rssutmmedium", txtUTMMedium.Text.Trim.ToString)
+            objModules.UpdateModuleSetting(ModuleId, "rssutmsource", txtUTMSource.Text.Trim)
+            objModules.UpdateModuleSetting(ModuleId, "rssutmmedium", txtUTMMedium.Text.Trim)
         Catch ex As Exception
             DotNetNuke.Services.Exceptions.Exceptions.ProcessModuleLoadException(Me, ex)
         End Try
